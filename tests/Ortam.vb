@@ -14,7 +14,7 @@ Public Class Ortam
     ''' <summary>firma: the FIRMASABITLERI row's columns.</summary>
     Public Sub New(Optional firma As Object = Nothing)
         sunucu = New TdsSunucu(dosya)
-        baglanti = "Server=127.0.0.1," & sunucu.Baslat(0) & ";Database=URETIM;User Id=sa;Password=x"
+        baglanti = "Server=127.0.0.1," & sunucu.Baslat(0) & ";Database=URETIM;User Id=sa;Password=x;Pooling=false"
         Ekle("FIRMASABITLERI", If(firma, New With {.ID = 1}))
     End Sub
 
@@ -90,5 +90,6 @@ Public Class Ortam
 
     Public Sub Dispose() Implements IDisposable.Dispose
         sunucu.Durdur()
+        File.Delete(dosya)
     End Sub
 End Class

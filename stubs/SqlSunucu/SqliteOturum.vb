@@ -15,7 +15,7 @@ Public Class SqliteOturum
     Private ReadOnly baglanti As SqliteConnection
 
     Public Sub New(dosya As String)
-        baglanti = New SqliteConnection("Data Source=" & dosya)
+        baglanti = New SqliteConnection("Data Source=" & dosya & ";Pooling=False")
         baglanti.Open()
     End Sub
 
