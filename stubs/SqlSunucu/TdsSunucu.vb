@@ -117,8 +117,9 @@ Public Class TdsSunucu
                     MesajYaz(akis, cevap.ToArray())
                 Loop
             End Using
-        Catch ex As IOException
-        Catch ex As ObjectDisposedException
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ObjectDisposedException
+        Catch ex As Exception
+            Console.Error.WriteLine("SqlSunucu: " & ex.Message)
         Finally
             istemci.Close()
             SyncLock istemciler
