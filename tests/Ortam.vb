@@ -56,7 +56,7 @@ Public Class Ortam
         Return New FisDetayBilgi With {.StokId = stok, .Miktar = miktar, .Lokasyon = lokasyon, .Barkod = barkod}
     End Function
 
-    ''' <summary>Runs sql with @p0, @p1... bound to degerler, or the names of an Ekle call, and returns its rows.</summary>
+    ''' <summary>Runs sql with its @names, in the order they first appear, bound to degerler; returns its rows.</summary>
     Public Function Oku(sql As String, ParamArray degerler As Object()) As List(Of Dictionary(Of String, Object))
         Dim satirlar As New List(Of Dictionary(Of String, Object))()
         Using c As New SqliteConnection("Data Source=" & dosya), cmd = c.CreateCommand()
