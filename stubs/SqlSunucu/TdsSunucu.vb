@@ -48,6 +48,7 @@ Public Class TdsSunucu
             Loop
         Catch ex As SocketException
         Catch ex As ObjectDisposedException
+        Catch ex As InvalidOperationException ' stopped before the thread came to accept
         End Try
     End Sub
 
