@@ -523,9 +523,10 @@ Public Class UretimIslem
     End Function
 
     ''' <summary>
-    ''' Average unit cost for miktar taken from the FIFO layers in the order the procedure returns
-    ''' them, then scaled by carpan. Quantity beyond the layers is priced at the last purchase
-    ''' price. Any error returns 0, and callers treat 0 as "use the last purchase price".
+    ''' Average unit cost for miktar, in base units like the layers' KALAN, taken from the FIFO
+    ''' layers in the order the procedure returns them, then scaled by carpan. Quantity beyond the
+    ''' layers is priced at the last purchase price. Any error returns 0, and callers treat 0 as
+    ''' "use the last purchase price".
     ''' </summary>
     Private Shared Function FifoFiyatAl(stokId As Long, detayId As Long, miktar As Decimal, carpan As Decimal, lokasyon As Long, tarih As String, sonAlisFiyat As Decimal, conn As SqlConnection, tran As SqlTransaction) As Decimal
         Try
@@ -856,16 +857,16 @@ Public Class UretimIslem
                         anaBirimMaliyet *= anaCarpan
                     ElseIf ayarlar.StokMaliyetTurleri = 2 OrElse ayarlar.UretimdeSonAlisFiyatiniMaliyetOlarakKullan Then
                         ' Son alis fiyatini kullan (FIFO yerine)
-                        anaBirimMaliyet = anaStokBilgi.SON_ALIS_FIYATI * anaCarpan * anaCarpan
+                        anaBirimMaliyet = anaStokBilgi.SON_ALIS_FIYATI * anaCarpan
                     Else
                         ' FIFO ile ana urun maliyeti
-                        Dim anaFifoMaliyet As Decimal = FifoFiyatAl(anaUrun.STOK, anaStokDetayId, anaMiktar, anaCarpan, recete.Lokasyon, tarihStr, anaStokBilgi.SON_ALIS_FIYATI * anaCarpan, conn, tran)
+                        Dim anaFifoMaliyet As Decimal = FifoFiyatAl(anaUrun.STOK, anaStokDetayId, anaMiktar * anaCarpan, anaCarpan, recete.Lokasyon, tarihStr, anaStokBilgi.SON_ALIS_FIYATI * anaCarpan, conn, tran)
                         ' A FIFO result of 0 means no usable cost, so the last purchase price is
                         ' used.
                         If anaFifoMaliyet > 0 Then
                             anaBirimMaliyet = anaFifoMaliyet
                         Else
-                            anaBirimMaliyet = anaStokBilgi.SON_ALIS_FIYATI * anaCarpan * anaCarpan
+                            anaBirimMaliyet = anaStokBilgi.SON_ALIS_FIYATI * anaCarpan
                         End If
                     End If
                 End If
@@ -995,13 +996,13 @@ Public Class UretimIslem
                         ' Masraf urunu: sabit masraf fiyati
                         altFiyat = MasrafFiyatAl(altUrun.STOK, altUrun.LOKASYON, altStokBilgi.KDV_TOPTAN, ayarlar.StokFiyatAdVarsayilan, conn, tran) * altCarpan
                     ElseIf ayarlar.StokMaliyetTurleri = 2 OrElse ayarlar.UretimdeSonAlisFiyatiniMaliyetOlarakKullan Then
-                        altFiyat = (altSonAlisFiyati * altCarpan) * altCarpan
+                        altFiyat = altSonAlisFiyati * altCarpan
                     Else
-                        Dim altFifoMaliyet As Decimal = FifoFiyatAl(altUrun.STOK, altStokDetayId, altMiktar, altCarpan, altUrun.LOKASYON, tarihStr, altSonAlisFiyati * altCarpan, conn, tran)
+                        Dim altFifoMaliyet As Decimal = FifoFiyatAl(altUrun.STOK, altStokDetayId, altMiktar * altCarpan, altCarpan, altUrun.LOKASYON, tarihStr, altSonAlisFiyati * altCarpan, conn, tran)
                         If altFifoMaliyet > 0 Then
                             altFiyat = altFifoMaliyet
                         Else
-                            altFiyat = (altSonAlisFiyati * altCarpan) * altCarpan
+                            altFiyat = altSonAlisFiyati * altCarpan
                         End If
                     End If
 
@@ -1096,7 +1097,8 @@ Public Class UretimIslem
                             ' recipes. URETILENMI<>1 skips main-product rows and RECETE<>@RID
                             ' skips the recipe's own rows. Every derived column is recomputed from
                             ' the new FIYAT with the same formulas FisDetayEkle uses, so the row
-                            ' stays consistent with its price.
+                            ' stays consistent with its price. TOPLAM_TEVKIF alone is recomputed
+                            ' later, once every price is final.
                             Using cmdFiyat As New SqlCommand("UPDATE FIS_DETAY SET FIYAT=@F, DAHIL_FIYAT=@F/100*(100+KDV_TOPTAN), TUTAR=MIKTAR_FIS*@F*KUR, DAHIL_TUTAR=MIKTAR_FIS*(@F/100*(100+KDV_TOPTAN))*KUR, TOPLAM_OTV=(MIKTAR_FIS*@F*KUR/100*OTV_ORAN)+OTV_TUTAR*MIKTAR_FIS, TOPLAM_KDV_MATRAHI=MIKTAR_FIS*@F*KUR+(MIKTAR_FIS*@F*KUR/100*OTV_ORAN)+OTV_TUTAR*MIKTAR_FIS, TOPLAM_KDV=(MIKTAR_FIS*@F*KUR+(MIKTAR_FIS*@F*KUR/100*OTV_ORAN)+OTV_TUTAR*MIKTAR_FIS)/100*KDV_TOPTAN, HESAPLANAN_FIYAT=@F, YEREL_FIYAT=@F*KUR WHERE FIS=@FIS AND STOK=@STOK AND URETILENMI<>1 AND RECETE<>@RID", conn, tran)
                                 cmdFiyat.Parameters.AddWithValue("@F", birimMaliyet2)
                                 cmdFiyat.Parameters.AddWithValue("@FIS", fisId)
@@ -1292,6 +1294,17 @@ Public Class UretimIslem
                 cmdMasraf.Parameters.AddWithValue("@FIS", fisId)
                 cmdMasraf.ExecuteNonQuery()
             End Using
+
+            ' The price updates above leave TOPLAM_TEVKIF as FisDetayEkle computed it from the
+            ' first price. It is recomputed from each row's final TUTAR and TOPLAM_KDV by the same
+            ' rule.
+            If ayarlar.CariTevkif Then
+                Using cmdTevkif As New SqlCommand("UPDATE FIS_DETAY SET TOPLAM_TEVKIF = CASE WHEN TUTAR >= @LIMIT AND TEVKIF > 0 THEN TOPLAM_KDV * TEVKIF / 100 ELSE 0 END WHERE FIS=@FIS", conn, tran)
+                    cmdTevkif.Parameters.AddWithValue("@LIMIT", ayarlar.TevkifAltLimit)
+                    cmdTevkif.Parameters.AddWithValue("@FIS", fisId)
+                    cmdTevkif.ExecuteNonQuery()
+                End Using
+            End If
 
             ' Fis recete kayitlari
             For Each recete In receteler

@@ -143,16 +143,19 @@ Public Class IslerTestleri
             o.Stok(63)
             o.Stok(65, kdv:=20, cinsi:=4)
             o.Stok(66, sonAlis:=5)
+            o.Stok(67, sonAlis:=3)
             o.Ekle("STOK_FIYAT", New With {.STOK = 65, .STOK_FIYAT_AD = 7, .FIYAT = 24, .KDV_DAHILMI = 1})
             o.Recete(6, 60, 1, 2)
             o.Bilesen(6, 61, 1, fiyat:=4)
             o.Bilesen(6, 63, 3, turu:=2)
             o.Bilesen(6, 65, 1)
             o.Bilesen(6, 66, 5)
+            o.Ekle("RECETE_DETAY", New With {.RECETE = 6, .STOK = 67, .MIKTAR = 1, .RECETE_MIKTAR_TURU = 1, .CARPAN = 2})
             ' Layers 6 at 2 and 3 at 4, 1 issued before: 5 at 2 and 3 at 4 remain.
             o.Giris(100001, 66, 1, 6, 2, "2026-01-01 00:00:00.000")
             o.Giris(100002, 66, 1, 3, 4, "2026-02-01 00:00:00.000")
             o.Ekle("FIS_DETAY", New With {.ID = 100003, .STOK = 66, .LOKASYON = 1, .MIKTAR_GIRIS = 0, .MIKTAR_CIKIS = 1, .FIS_TARIHI = "2026-03-01 00:00:00.000"})
+            o.Giris(100004, 67, 1, 1, 1)
 
             o.Sat(1504, 0, Ortam.Satir(60, 4))
 
@@ -164,6 +167,8 @@ Public Class IslerTestleri
             Ortam.Yakin(20, o.Detay(65).Single()("FIYAT"))
             ' 10 needed: 5 x 2 + 3 x 4 + 2 at the last purchase price 5 = 32.
             Ortam.Yakin(3.2, o.Detay(66).Single()("FIYAT"))
+            ' 2 packs of 2 are 4 base units: 1 at 1 from the layer and 3 at 3, so 2.5 a unit, 5 a pack.
+            Ortam.Yakin(5, o.Detay(67).Single()("FIYAT"))
         End Using
     End Sub
 
@@ -172,7 +177,7 @@ Public Class IslerTestleri
         Using o As New Ortam(New With {.ID = 1, .DOVIZ_AD = 1, .DOVIZ_KUR_SECIMI = 1, .TEVKIF_ALT_LIMIT = 100})
             o.Ekle("DOVIZ_KUR_SON", New With {.DOVIZ_AD = 2, .ALIS = 30, .SATIS = 32, .EFEKTIF_ALIS = 29, .EFEKTIF_SATIS = 33})
             o.Ekle("CARI", New With {.ID = 5, .TEVKIFAT = 1})
-            o.Ekle("STOK", New With {.ID = 70, .STOK_CINSI = 1, .KDV_TOPTAN = 20, .OTV_ORAN = 10, .OTV_TUTAR = 1})
+            o.Ekle("STOK", New With {.ID = 70, .STOK_CINSI = 1, .KDV_TOPTAN = 20, .OTV_ORAN = 10, .OTV_TUTAR = 1, .TEVKIF = 50})
             o.Ekle("STOK", New With {.ID = 71, .STOK_CINSI = 1, .KDV_TOPTAN = 20, .TEVKIF = 50, .SON_ALIS_FIYAT = 60})
             o.Ekle("RECETE", New With {.ID = 7, .STOK = 70, .AKTIF = 1, .RECETE_TIPI = 1, .DOVIZ_AD = 2, .MIKTAR = 1})
             o.Bilesen(7, 71, 1)
@@ -190,6 +195,7 @@ Public Class IslerTestleri
             Ortam.Yakin(60, ana("YEREL_FIYAT"))
             Ortam.Yakin(70, ana("TOPLAM_OTV"))
             Ortam.Yakin(134, ana("TOPLAM_KDV"))
+            Ortam.Yakin(67, ana("TOPLAM_TEVKIF"))
             Dim kart = o.Kart(70)
             Ortam.Yakin(67 / 30, kart("SON_ALIS_FIYAT"))
             Assert.Equal(2L, kart("SON_ALIS_DOVIZ_AD"))

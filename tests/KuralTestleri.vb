@@ -40,6 +40,7 @@ Public Class KuralTestleri
             o.Stok(112, cinsi:=4)
             o.Stok(113, sonAlis:=5)
             o.Stok(114, cinsi:=4)
+            o.Stok(115, sonAlis:=5)
             o.Ekle("STOK_FIYAT", New With {.STOK = 112, .STOK_FIYAT_AD = 8, .FIYAT = 6, .KDV_DAHILMI = 0},
                    New With {.STOK = 112, .STOK_FIYAT_AD = 7, .FIYAT = 99, .KDV_DAHILMI = 0},
                    New With {.STOK = 114, .STOK_FIYAT_AD = 8, .FIYAT = 99, .KDV_DAHILMI = 0})
@@ -49,15 +50,18 @@ Public Class KuralTestleri
             o.Bilesen(17, 112, 1)
             o.Bilesen(17, 113, 1)
             o.Bilesen(17, 114, 1, fiyat:=3)
+            o.Ekle("RECETE_DETAY", New With {.RECETE = 17, .STOK = 115, .MIKTAR = 1, .RECETE_MIKTAR_TURU = 1, .CARPAN = 2})
 
             o.Sat(1601, 0, Ortam.Satir(110, 1))
 
             ' Manual cost without a price stays 0; the location's price name before the default;
-            ' the last purchase price, not FIFO, when the setting asks; the recipe price first.
+            ' the last purchase price, not FIFO, when the setting asks, once per pack of CARPAN; the
+            ' recipe price first.
             Ortam.Yakin(0, o.Detay(111).Single()("FIYAT"))
             Ortam.Yakin(6, o.Detay(112).Single()("FIYAT"))
             Ortam.Yakin(5, o.Detay(113).Single()("FIYAT"))
             Ortam.Yakin(3, o.Detay(114).Single()("FIYAT"))
+            Ortam.Yakin(10, o.Detay(115).Single()("FIYAT"))
         End Using
     End Sub
 
