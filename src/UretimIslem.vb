@@ -31,7 +31,7 @@ Public Class UretimIslem
                 LogBilgi("AltRecetelerUretilir=" & altRecetelerUretilir.ToString())
 
                 ' Fis detaylarini barkod bazinda birlestir (ayni urun ayri satir olmasin)
-                Dim birlesttirilmisSatirlar As New List(Of FisDetayBilgi)()
+                Dim birlestirilmisSatirlar As New List(Of FisDetayBilgi)()
                 ' The key is the barcode, or STOK_ plus the stock ID when there is none. The same
                 ' stock sold under two barcodes therefore stays as two lines.
                 Dim birlestirmeDict As New Dictionary(Of String, FisDetayBilgi)()
@@ -55,13 +55,13 @@ Public Class UretimIslem
                         yeniSatir.Lokasyon = s.Lokasyon
                         yeniSatir.Barkod = s.Barkod
                         birlestirmeDict(anahtar) = yeniSatir
-                        birlesttirilmisSatirlar.Add(yeniSatir)
+                        birlestirilmisSatirlar.Add(yeniSatir)
                     End If
                 Next
 
-                LogBilgi("Birlestirme sonrasi satir sayisi: " & birlesttirilmisSatirlar.Count & " (onceki: " & satirlar.Count & ")")
+                LogBilgi("Birlestirme sonrasi satir sayisi: " & birlestirilmisSatirlar.Count & " (onceki: " & satirlar.Count & ")")
 
-                For Each satir In birlesttirilmisSatirlar
+                For Each satir In birlestirilmisSatirlar
                     ' A failure on one line, including the rethrow from UretimFisiOlustur after
                     ' rollback, is logged here, and the next line continues. Documents already
                     ' committed for earlier lines stay.
@@ -1090,7 +1090,7 @@ Public Class UretimIslem
                             Dim rKur As Decimal = KurVer(receteAnaUrun(rid).DOVIZ_AD, ayarlar.VarsayilanDovizAdId, ayarlar.DovizKurSecimiId, conn, tran)
                             ' Unit cost in the product's own currency: 240 over 12 units at rate 1
                             ' gives 20.
-                            Dim birimMaliyet2 As Decimal = (toplamMaliyet / uretimMiktar) / rKur
+                            Dim birimMaliyet As Decimal = (toplamMaliyet / uretimMiktar) / rKur
                             ' Bu urunun diger recetelerdeki satirlarinin FIYAT'ini guncelle
                             Dim anaStokId As Long = receteAnaUrun(rid).STOK
                             ' Reprices the rows where this recipe's product is consumed by other
@@ -1100,7 +1100,7 @@ Public Class UretimIslem
                             ' stays consistent with its price. TOPLAM_TEVKIF alone is recomputed
                             ' later, once every price is final.
                             Using cmdFiyat As New SqlCommand("UPDATE FIS_DETAY SET FIYAT=@F, DAHIL_FIYAT=@F/100*(100+KDV_TOPTAN), TUTAR=MIKTAR_FIS*@F*KUR, DAHIL_TUTAR=MIKTAR_FIS*(@F/100*(100+KDV_TOPTAN))*KUR, TOPLAM_OTV=(MIKTAR_FIS*@F*KUR/100*OTV_ORAN)+OTV_TUTAR*MIKTAR_FIS, TOPLAM_KDV_MATRAHI=MIKTAR_FIS*@F*KUR+(MIKTAR_FIS*@F*KUR/100*OTV_ORAN)+OTV_TUTAR*MIKTAR_FIS, TOPLAM_KDV=(MIKTAR_FIS*@F*KUR+(MIKTAR_FIS*@F*KUR/100*OTV_ORAN)+OTV_TUTAR*MIKTAR_FIS)/100*KDV_TOPTAN, HESAPLANAN_FIYAT=@F, YEREL_FIYAT=@F*KUR WHERE FIS=@FIS AND STOK=@STOK AND URETILENMI<>1 AND RECETE<>@RID", conn, tran)
-                                cmdFiyat.Parameters.AddWithValue("@F", birimMaliyet2)
+                                cmdFiyat.Parameters.AddWithValue("@F", birimMaliyet)
                                 cmdFiyat.Parameters.AddWithValue("@FIS", fisId)
                                 cmdFiyat.Parameters.AddWithValue("@STOK", anaStokId)
                                 cmdFiyat.Parameters.AddWithValue("@RID", rid)
@@ -1141,12 +1141,12 @@ Public Class UretimIslem
                     Dim toplamMaliyet As Decimal = receteMaliyet(receteId)
                     Dim anaMiktar As Decimal = receteUretimMiktar(receteId)
                     Dim anaStokBilgi As StokBilgi = receteStokBilgi(receteId)
-                    Dim anaUr As ReceteAnaUrunBilgi = receteAnaUrun(receteId)
-                    Dim anaCarpan As Decimal = If(anaUr.CARPAN > 0, anaUr.CARPAN, 1D)
+                    Dim anaUrun As ReceteAnaUrunBilgi = receteAnaUrun(receteId)
+                    Dim anaCarpan As Decimal = If(anaUrun.CARPAN > 0, anaUrun.CARPAN, 1D)
                     toplamMaliyetTamami = toplamMaliyetTamami + toplamMaliyet
-                    Dim anaKur As Decimal = KurVer(anaUr.DOVIZ_AD, ayarlar.VarsayilanDovizAdId, ayarlar.DovizKurSecimiId, conn, tran)
+                    Dim anaKur As Decimal = KurVer(anaUrun.DOVIZ_AD, ayarlar.VarsayilanDovizAdId, ayarlar.DovizKurSecimiId, conn, tran)
 
-                    If anaUr.RECETE_TIPI = 1 Then
+                    If anaUrun.RECETE_TIPI = 1 Then
                         ' When inputs net to zero or less, the main row stays at 0 and the last
                         ' price is not touched.
                         If anaMiktar > 0 AndAlso toplamMaliyet > 0 Then
@@ -1185,9 +1185,9 @@ Public Class UretimIslem
                             ' with carpan 5 gives 10. SON_DOVIZ_FIYAT is also divided by the rate,
                             ' which KurVer keeps non-zero.
                             Using cmdSon As New SqlCommand("EXEC SON_FIYAT_GUNCELLE @ID=@STOK, @SON_DOVIZ_FIYAT=@SDF, @SON_DOVIZ=@SD, @SON_KUR=@SK, @MALIYET=@M, @TARIH=@T", conn, tran)
-                                cmdSon.Parameters.AddWithValue("@STOK", anaUr.STOK)
+                                cmdSon.Parameters.AddWithValue("@STOK", anaUrun.STOK)
                                 cmdSon.Parameters.AddWithValue("@SDF", (birimMatrah / anaKur) / anaCarpan)
-                                cmdSon.Parameters.AddWithValue("@SD", anaUr.DOVIZ_AD)
+                                cmdSon.Parameters.AddWithValue("@SD", anaUrun.DOVIZ_AD)
                                 cmdSon.Parameters.AddWithValue("@SK", anaKur)
                                 cmdSon.Parameters.AddWithValue("@M", birimMatrah / anaCarpan)
                                 cmdSon.Parameters.AddWithValue("@T", tarihStr)
@@ -1221,9 +1221,9 @@ Public Class UretimIslem
                         End Using
                         If anaBirimMatrah > 0 Then
                             Using cmdSon As New SqlCommand("EXEC SON_FIYAT_GUNCELLE @ID=@STOK, @SON_DOVIZ_FIYAT=@SDF, @SON_DOVIZ=@SD, @SON_KUR=@SK, @MALIYET=@M, @TARIH=@T", conn, tran)
-                                cmdSon.Parameters.AddWithValue("@STOK", anaUr.STOK)
+                                cmdSon.Parameters.AddWithValue("@STOK", anaUrun.STOK)
                                 cmdSon.Parameters.AddWithValue("@SDF", (anaBirimMatrah / anaKur) / anaCarpan)
-                                cmdSon.Parameters.AddWithValue("@SD", anaUr.DOVIZ_AD)
+                                cmdSon.Parameters.AddWithValue("@SD", anaUrun.DOVIZ_AD)
                                 cmdSon.Parameters.AddWithValue("@SK", anaKur)
                                 cmdSon.Parameters.AddWithValue("@M", anaBirimMatrah / anaCarpan)
                                 cmdSon.Parameters.AddWithValue("@T", tarihStr)
@@ -1232,7 +1232,7 @@ Public Class UretimIslem
                         End If
                     End If
 
-                    LogBilgi("ANA mamul maliyet guncelendi: StokId=" & anaUr.STOK & " ToplamMaliyet=" & toplamMaliyet)
+                    LogBilgi("ANA mamul maliyet guncelendi: StokId=" & anaUrun.STOK & " ToplamMaliyet=" & toplamMaliyet)
                 End If
             Next
 
