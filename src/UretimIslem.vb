@@ -113,7 +113,6 @@ Public Class UretimIslem
                             ' itself.
                             AltReceteleriTopla(ustRecete, receteler, conn)
                         End If
-                        ustRecete.AltRecete = False
                         ' The top recipe is appended after its sub-recipes. The descending sort on
                         ' AltRecete that follows moves every sub-recipe (True) ahead of it.
                         ' List.Sort is not stable, so the order among the sub-recipes themselves
@@ -1130,8 +1129,6 @@ Public Class UretimIslem
             End If
 
             ' Asama 2: Ana urun ve cikti fiyatlarini maliyete gore guncelle
-            Dim toplamMaliyetTamami As Decimal = 0
-
             ' Stage 2: type 1 puts the accumulated cost on the main row, and type 2 spreads it
             ' over its output rows. Both then refresh the product's last price and cost.
             For Each recete In receteler
@@ -1143,7 +1140,6 @@ Public Class UretimIslem
                     Dim anaStokBilgi As StokBilgi = receteStokBilgi(receteId)
                     Dim anaUrun As ReceteAnaUrunBilgi = receteAnaUrun(receteId)
                     Dim anaCarpan As Decimal = If(anaUrun.CARPAN > 0, anaUrun.CARPAN, 1D)
-                    toplamMaliyetTamami = toplamMaliyetTamami + toplamMaliyet
                     Dim anaKur As Decimal = KurVer(anaUrun.DOVIZ_AD, ayarlar.VarsayilanDovizAdId, ayarlar.DovizKurSecimiId, conn, tran)
 
                     If anaUrun.RECETE_TIPI = 1 Then
@@ -1406,10 +1402,9 @@ Public Class UretimIslem
 
         ' All amounts are in local currency. Two units at 50 with rate 1 give TUTAR 100. With OTV
         ' 10% and OTV_TUTAR 1, the OTV is 10 + 2 = 12, the tax base 112, and KDV 20% on it 22.4.
-        Dim satirKur As Decimal = kur
         Dim dahilFiyat As Decimal = (fiyat / 100) * (100 + kdvToptan)
-        Dim tutar As Decimal = (miktar * fiyat) * satirKur
-        Dim dahilTutar As Decimal = (miktar * dahilFiyat) * satirKur
+        Dim tutar As Decimal = (miktar * fiyat) * kur
+        Dim dahilTutar As Decimal = (miktar * dahilFiyat) * kur
         Dim toplamOtv As Decimal = (tutar / 100) * otvOran + otvTutar * miktar
         Dim kdvMatrahi As Decimal = tutar + toplamOtv
         Dim toplamKdv As Decimal = (kdvMatrahi / 100) * kdvToptan
